@@ -1671,6 +1671,7 @@ Public Class PrintService
         If ret.Length = 0 Then Exit Sub
 
         ' Erzeugen des Anzeigefensters
+        RV = New ReportViewer
         RV.Parent = FParent ' Control
         RV.Dock = DockStyle.Fill
 
@@ -1694,10 +1695,8 @@ Public Class PrintService
 
         Else
             ' Drucken direkt
-
-            FRPD.PrintToPrinter(Copiesx, True, PageVonx, PageBisx)
-            FRPD.Close()
-            FRPD.Dispose()
+            RV.LocalReport.ReportPath = ret
+            RV.PrintDialog()
         End If
 
 
