@@ -8,6 +8,7 @@ su postgres -c "psql -tAc \"SELECT 1 FROM pg_roles WHERE rolname='ks800'\"" | gr
 su postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname='ks800'\"" | grep -q 1 ||
   su postgres -c "createdb -O ks800 ks800"
 export PGPASSWORD=ks800
+export PGOPTIONS=--client-min-messages=warning
 for f in db/schema.sql example/sample.sql; do
   psql -h localhost -U ks800 -d ks800 -q -v ON_ERROR_STOP=1 -f "$f"
 done
