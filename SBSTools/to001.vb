@@ -1,5 +1,3 @@
-Imports System.IO
-
 Namespace SBSTools
     Public Module to005
         Public Function CheckFile(path As String) As Boolean

@@ -6,7 +6,6 @@
 ' "QE_DatabaseType") with <Field name=../> children.
 ' Rendering: texts and formula texts in file order; with a data source its column names and one line per row, joined
 ' by " | "; then per subreport "--- " & name and its rendering. Printing appends to %TEMP%/ks800spool_<printer>.txt.
-Imports System.IO
 Imports CrystalDecisions.Shared
 Imports CrystalDecisions.ReportAppServer
 

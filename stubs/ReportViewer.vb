@@ -1,6 +1,4 @@
 ' Stand-in for Microsoft.Reporting.WinForms (ReportViewer for .rdl files): shows the report file's text; PrintDialog spools it.
-Imports System.IO
-Imports System.Windows.Forms
 
 Namespace Microsoft.Reporting.WinForms
 

@@ -1,5 +1,4 @@
 ' Stand-in for CrystalDecisions.Windows.Forms (Crystal Reports viewer): shows the text rendering of its ReportSource.
-Imports System.Windows.Forms
 Imports CrystalDecisions.Shared
 
 Namespace CrystalDecisions.Windows.Forms
