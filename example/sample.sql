@@ -33,17 +33,6 @@ INSERT INTO S997 (S997_Group, S997_ApplKz, S997_Name, S997_Type, S997_Xml) VALUE
   <SUBREPORT><REPORT><NAME>Pos</NAME><SQLDATA>SELECT pos_ord, pos_nr, pos_article, pos_qty FROM POS WHERE pos_ord IN (SELECT _TMPTABLE_Num1 FROM _TMPTABLE) ORDER BY pos_ord, pos_nr</SQLDATA></REPORT></SUBREPORT>
   <FOODLINE><FOMID>info@example.org</FOMID><FURIGHT>Demo GmbH</FURIGHT></FOODLINE>
 </root>'),
-('DEMO', 'DG1K800', 'ORDERS_PDF', 'PRINT', '<root>
-  <REPORT>Orders.rpt</REPORT>
-  <TABLE>ORD</TABLE>
-  <PREVIEW>0</PREVIEW>
-  <EXPORTPATH>/tmp/ks800export</EXPORTPATH>
-  <SQLLIST>SELECT ord_nr, ord_customer, ord_date, ord_amount FROM ORD ORDER BY ord_nr</SQLLIST>
-  <SQLLISTFIELD>ord_nr;ord_customer;ord_date;ord_amount</SQLLISTFIELD>
-  <SQLDATA>SELECT _TMPTABLE_Text1 AS ord_nr, _TMPTABLE_Text2 AS customer, _TMPTABLE_Text3 AS ord_date, _TMPTABLE_Num4 AS amount FROM _TMPTABLE ORDER BY _TMPTABLE_ID</SQLDATA>
-  <SUBREPORT><REPORT><NAME>Pos</NAME><SQLDATA>SELECT pos_ord, pos_nr, pos_article, pos_qty FROM POS WHERE pos_ord IN (SELECT _TMPTABLE_Num1 FROM _TMPTABLE) ORDER BY pos_ord, pos_nr</SQLDATA></REPORT></SUBREPORT>
-  <FOODLINE><FOMID>info@example.org</FOMID><FURIGHT>Demo GmbH</FURIGHT></FOODLINE>
-</root>'),
 ('DEMO', 'DG1K800', 'ORDERS_RDL', 'PRINT', '<root>
   <REPORT>Orders.rdl</REPORT>
   <TABLE>ORD</TABLE>
@@ -52,3 +41,8 @@ INSERT INTO S997 (S997_Group, S997_ApplKz, S997_Name, S997_Type, S997_Xml) VALUE
   <SQLLISTFIELD>ord_nr;ord_customer;ord_date;ord_amount</SQLLISTFIELD>
   <SQLDATA>SELECT * FROM _TMPTABLE ORDER BY _TMPTABLE_ID</SQLDATA>
 </root>');
+-- ORDERS_PDF: ORDERS without preview, exported to a folder.
+INSERT INTO S997 (S997_Group, S997_ApplKz, S997_Name, S997_Type, S997_Xml)
+SELECT S997_Group, S997_ApplKz, 'ORDERS_PDF', S997_Type,
+       replace(S997_Xml, '<PREVIEW>1</PREVIEW>', '<PREVIEW>0</PREVIEW><EXPORTPATH>/tmp/ks800export</EXPORTPATH>')
+FROM S997 WHERE S997_Group = 'DEMO' AND S997_ApplKz = 'DG1K800' AND S997_Name = 'ORDERS';
