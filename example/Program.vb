@@ -36,11 +36,7 @@ Module Program
         Dim ds As DataSet = ks000.GetDataSql("LIST", ps.claPrintMenue.prtSqlList, Nothing, Nothing, "", Nothing)
         If ds IsNot Nothing Then grid.DataSource = ds.Tables("LIST")
 
-        AddHandler btn.Click, Sub()
-                                  ' A preview clears FParent, so it is handed in again for each print.
-                                  ps.FParent = pnl
-                                  ps.PrintTable("", Nothing, grid)
-                              End Sub
+        AddHandler btn.Click, Sub() ps.PrintTable("", Nothing, grid)
         Application.Run(frm)
         ps.dispose()
         DBCon.Close()

@@ -316,7 +316,7 @@ Public Class PrintService
                             FclaPrintMenue.ConfigMasks = XmlLineToc.InnerText
                         End If
 
-                        If XmlLineToc.Name.ToUpper = "MASKSEL" Then
+                        If XmlLineToc.Name.ToUpper = "TABLESEL" Then
                             FclaPrintMenue.ConfigParamSel = XmlLineToc.InnerText
                         End If
 
@@ -673,8 +673,9 @@ Public Class PrintService
         Try
 
             If ReportArt = 0 Then
-                ' A previous document is released before a new one is built into the same field.
-                If FRPD IsNot Nothing Then FRPD.Dispose()
+                ' A previous document is released before a new one is built into the same field,
+                ' unless a permanent menu still shows it in its own preview form.
+                If FRPD IsNot Nothing And Not bPrintMenuPermanent Then FRPD.Dispose()
 
                 ' 1. Schritt: ReportDocument
                 FRPD = PrintCR(prtReport, ADT)
@@ -725,9 +726,16 @@ Public Class PrintService
 
         Dim AusgabeArt As String = ""
         Dim XML_Style As Boolean = False
+        Dim DS As DataSet = ADT.DataSet
+
+        ' A table outside any DataSet is written through a DataSet holding a copy of it.
+        If DS Is Nothing Then
+            DS = New DataSet
+            DS.Tables.Add(ADT.Copy())
+        End If
 
         ' Übergabe des Schemas als XSD File
-        ADT.DataSet.WriteXmlSchema(Gs_REPORTDATAPATH &
+        DS.WriteXmlSchema(Gs_REPORTDATAPATH &
             Mid(prtReport, 1, prtReport.Length - 3) & "xsd")
         ' The schema above is written before this check, so it exists even when the report file is
         ' missing. Its name replaces the last three characters of prtReport: Orders.rpt gives
@@ -818,7 +826,7 @@ Public Class PrintService
 
             ' Same naming as the schema: Orders_xml.rpt writes Orders_xml.xml next to
             ' Orders_xml.xsd.
-            ADT.DataSet.WriteXml(Gs_REPORTDATAPATH &
+            DS.WriteXml(Gs_REPORTDATAPATH &
                     Mid(prtReport, 1, prtReport.Length - 3) _
                     & "xml")
 
@@ -1512,9 +1520,6 @@ Public Class PrintService
                 GCLV_Msg.Put(ErrTxt & sqlTab, "_Msg1")
                 Msg(MsgType.Info, Nothing, "MSG0042", ErrTxt, 0, Nothing, CType(-1, MessageBoxButtons), MessageBoxDefaultButton.Button1, Nothing, Nothing)
             End If
-        Else
-            bPrintError = True
-
         End If
 
         If Not ADT Is Nothing Then
@@ -1589,6 +1594,8 @@ Public Class PrintService
             PageBisx = AClaSettings.PageBis
         End If
 
+        ' Without stored printer settings the defaults are used.
+        If AClaSettings Is Nothing Then AClaSettings = New CLA_PrinterSettings
         ' The only caller passes the Boolean bPreview, which is never Nothing once boxed, so the
         ' configured preview flag always replaces the one from the printer settings.
         bPreviewx = AClaSettings.Preview
@@ -1596,8 +1603,6 @@ Public Class PrintService
 
 
         If bPreviewx Then
-
-            FParent = Nothing
 
             ' ReportDocument direkt an den Viewer übergeben
             Crv.ReportSource = FRPD
@@ -1675,12 +1680,12 @@ Public Class PrintService
         RV.Parent = FParent ' Control
         RV.Dock = DockStyle.Fill
 
+        ' Without stored printer settings the defaults are used.
+        If AClaSettings Is Nothing Then AClaSettings = New CLA_PrinterSettings
         bPreviewx = AClaSettings.Preview
         If Not APreview Is Nothing Then bPreviewx = APreview
 
         If bPreviewx Then
-
-            FParent = Nothing
             ' RV is declared as Object, so these members are resolved at run time.
             RV.LocalReport.ReportPath = ret
             RV.ShowBackButton = True

@@ -51,7 +51,11 @@ Public Class PrintServiceTests
         Report("P2.rpt", Sec(Txt("T", "TstTitle"), "<Formula name=""F"">$FULEFT/$FURIGHT</Formula>"))
         Config("P2", "<REPORT>P2.rpt</REPORT><FOODLINE><FOMID>m@x</FOMID><FURIGHT>Firma</FURIGHT></FOODLINE>")
         Dim pnl As New Panel
-        Service("P2", pnl).PrintTable("", Table({1, "Alpha"}, {2, "Beta"}))
+        Dim t = Table({1, "Alpha"}, {2, "Beta"})
+        t.DataSet.Tables.Remove(t)
+        Dim ps = Service("P2", pnl)
+        ps.PrinterSettings = Nothing
+        ps.PrintTable("", t)
         Dim s = Shown(pnl)
         Assert.Contains("Testtitel m@x", s)
         Assert.Contains("P2.rpt/Firma", s)
@@ -116,8 +120,8 @@ Public Class PrintServiceTests
         Assert.Equal("1 1 Alpha FIX,3 3 Gamma FIX", Query(sql & "'tester'").Rows(0)(0))
         Assert.Equal("7", Query(sql & "'other'").Rows(0)(0))
         ps.bPrintasSelected = True
-        ps.FParent = pnl
         ps.PrintTable("")
+        Assert.Contains("Auswahl", Shown(pnl))
         Assert.Equal("1,2", Query("SELECT string_agg(prt_t_ord_id::text, ',' ORDER BY 1) FROM prt_t_ord WHERE prt_t_ord_user = 'tester'").Rows(0)(0))
     End Sub
 
@@ -155,7 +159,9 @@ Public Class PrintServiceTests
         Service("P6", pnl).PrintTable("", Table({1, "Alpha"}))
         Assert.Matches("--- Head.rpt[\s\S]*p1[\s\S]*--- Pos_xml.rpt[\s\S]*h1", Shown(pnl))
         pnl = New Panel
-        Service("P6X", pnl).PrintTable("", Table({1, "Alpha"}))
+        Dim t = Table({1, "Alpha"})
+        t.DataSet.Tables.Remove(t)
+        Service("P6X", pnl).PrintTable("", t)
         Assert.Matches("--- Head.rpt[\s\S]*h1[\s\S]*--- Pos_xml.rpt[\s\S]*p1", Shown(pnl))
         Assert.Contains("Alpha", File.ReadAllText(Gs_REPORTDATAPATH & "P6_xml.xml"))
     End Sub
@@ -171,6 +177,10 @@ Public Class PrintServiceTests
             ps.PrintTable("", Table({1, "Alpha"}))
             Assert.Contains("Dauer", Shown(Assert.IsType(Of DGFrm.DGForm)(Assert.Single(frm.MdiChildren))))
             Assert.Empty(pnl.Controls)
+            ps.PrintTable("", Table({2, "Beta"}))
+            Dim first As CrystalDecisions.Windows.Forms.CrystalReportViewer = frm.MdiChildren(0).Controls(0)
+            Assert.Equal(2, frm.MdiChildren.Length)
+            Assert.Single(CType(first.ReportSource, ReportDocument).Rows)
         End Using
     End Sub
 
@@ -180,7 +190,10 @@ Public Class PrintServiceTests
         Config("P8", "<REPORT>P8.rdl</REPORT>")
         Config("P8D", "<REPORT>P8.rdl</REPORT><PREVIEW>0</PREVIEW>")
         Dim pnl As New Panel
-        Service("P8", pnl).PrintTable("", Table({1, "Alpha"}))
+        Dim ps = Service("P8", pnl)
+        ps.PrinterSettings = Nothing
+        ps.PrintTable("", Table({1, "Alpha"}))
+        ps.PrintTable("")
         Assert.IsType(Of Microsoft.Reporting.WinForms.ReportViewer)(pnl.Controls(0))
         Assert.Contains("rdl body", Shown(pnl))
         File.Delete(Spool("Default"))
