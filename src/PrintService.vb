@@ -598,12 +598,12 @@ Public Class PrintService
                                        ATmpTabName As String) As DataTable
 
         Dim dt As DataTable = Nothing
-        Dim wicerr As String = "true"
+        Dim ErrTxt As String = "true"
         Dim ErrCol As New Collection
         Dim i As Integer
         Dim tmpSql As String
         Dim al As DataSet
-        Dim Dependenci As Object = Nothing
+        Dim cmd As Object = Nothing
 
         GCLV_Print.Put(Param5, "$PARAM5")
 
@@ -628,9 +628,9 @@ Public Class PrintService
         End If
 
 
-        al = GetDataSql(ATmpTabName, tmpSql, Dependenci, Nothing, wicerr, Nothing)
+        al = GetDataSql(ATmpTabName, tmpSql, cmd, Nothing, ErrTxt, Nothing)
         If al Is Nothing Then
-            al = GetDataSql(ATmpTabName, tmpSql, Dependenci, Nothing, "", Nothing)
+            al = GetDataSql(ATmpTabName, tmpSql, cmd, Nothing, "", Nothing)
         End If
 
         If Not al Is Nothing Then
@@ -724,7 +724,7 @@ Public Class PrintService
         Dim iProc As Boolean = False
         Dim tabv As String
 
-        Dim AusgabeArt As String = ""
+        Dim ReportPath As String = ""
         Dim XML_Style As Boolean = False
         Dim DS As DataSet = ADT.DataSet
 
@@ -740,15 +740,15 @@ Public Class PrintService
         ' The schema above is written before this check, so it exists even when the report file is
         ' missing. Its name replaces the last three characters of prtReport: Orders.rpt gives
         ' Orders.xsd in Gs_REPORTDATAPATH.
-        AusgabeArt = CheckFile(APrtFile) ' Prüfen, ob Reporteintrag vorhanden
+        ReportPath = CheckFile(APrtFile) ' Prüfen, ob Reporteintrag vorhanden
 
         ' Wenn es den Report nicht gibt, dann raus hier 
-        If AusgabeArt.Length = 0 Then
+        If ReportPath.Length = 0 Then
             Return Nothing
         End If
 
         If SysVar.G_Log >= 60 Then
-            MsgLog("PRINTCR WriteXML:" & AusgabeArt, "SQL", CType(0, EventLogEntryType))
+            MsgLog("PRINTCR WriteXML:" & ReportPath, "SQL", CType(0, EventLogEntryType))
         End If
 
         ' An empty table ends the print with a message; Print then sets bPrintError.
@@ -771,7 +771,7 @@ Public Class PrintService
             '---------------------------------
             ' Einlesen des Reports 
             '---------------------------------
-            RPDPrint.FileName = AusgabeArt
+            RPDPrint.FileName = ReportPath
         Catch ex As Exception
             MsgBox("Fehler in >PrintCR< bei Übergabe Report an CrystalReports:" & vbCr & ex.Message)
             Return Nothing
@@ -901,25 +901,25 @@ Public Class PrintService
     Private Function CheckFile(APrtFile As String) As String
 
         Dim Ausgabetext As String = APrtFile
-        Dim RestultFile As Boolean
+        Dim FileFound As Boolean
         MsgLog("Printfile " & APrtFile, "PrintServiceErr", EventLogEntryType.Information)
 
         ' Cust Path
         If Gs_REPORTPATHCUST.Length > 0 Then
             Ausgabetext = Gs_REPORTPATHCUST & APrtFile
-            RestultFile = to005.CheckFile(Ausgabetext)
+            FileFound = to005.CheckFile(Ausgabetext)
         End If
 
-        ' RestultFile starts as False, so an empty customer path goes straight to the standard
+        ' FileFound starts as False, so an empty customer path goes straight to the standard
         ' path.
-        If RestultFile = False Then
+        If FileFound = False Then
             Ausgabetext = Gs_REPORTPATH & APrtFile
-            RestultFile = to005.CheckFile(Ausgabetext)
+            FileFound = to005.CheckFile(Ausgabetext)
         End If
 
         MsgLog("Printfile mit Pfad " & Ausgabetext, "PrintServiceErr", EventLogEntryType.Information)
 
-        If RestultFile = False Then
+        If FileFound = False Then
             MsgLog("cla800 Checkfile Druck wird abgebrochen Datei nicht da? " & Ausgabetext, "PrintServiceErr", EventLogEntryType.Information)
             ' Eintrag nicht vorhanden
             GCLV_Msg.Put(Ausgabetext, "_Msg1")
@@ -1544,7 +1544,7 @@ Public Class PrintService
         Dim PageVonx As Integer = 1
         Dim PageBisx As Integer = 9999
         Dim bPreviewx As Boolean
-        Dim iajo As ViewerExportFormats = CType(1031, ViewerExportFormats)
+        Dim ExportFormats As ViewerExportFormats = CType(1031, ViewerExportFormats)
         Dim qtext As String = ""
         Dim PrintForm As DGForm = Nothing
 
@@ -1616,7 +1616,7 @@ Public Class PrintService
             Crv.ShowPrintButton = AClaSettings.ShowPrintButton
             Crv.ShowRefreshButton = AClaSettings.ShowRefreshButton
             Crv.ShowTextSearchButton = AClaSettings.ShowTextSearchButton
-            Crv.AllowedExportFormats = iajo
+            Crv.AllowedExportFormats = ExportFormats
             Crv.ShowLogo = False
             Crv.ShowFirstPage()
             Crv.ToolPanelView = ToolPanelViewType.None
