@@ -214,7 +214,6 @@ Public Class PrintService
     Public Function ReadConfig(ByRef AParam As String) As Boolean
         ReadConfig = False
         Dim tmp As String
-        Dim clvhelp As Collection = Nothing
         Dim XmlDoc As XmlDocument
         Dim XmlLinesToc As XmlNodeList
         Dim XmlLineToc As XmlNode
@@ -508,7 +507,6 @@ Public Class PrintService
     Public Sub MPrint()
 
         Dim SQL As String = ""
-        Dim TmpTabName As String = ""
 
         GCLV_Print.Put("Last_Value", "$LASTVALUE")
 
@@ -530,7 +528,7 @@ Public Class PrintService
 
         If Not _gridView Is Nothing Then
             ' PrintTableView_MS reads the name from _TMPTABLE, not from this return value.
-            TmpTabName = TmpTableCreate(FTableView, _gridView)
+            TmpTableCreate(FTableView, _gridView)
         End If
 
         If prttyp = PrintType.ptTabView Then
@@ -551,7 +549,6 @@ Public Class PrintService
         Dim ldt As DataTable
         ' The text true marks success; any other text is an error message.
         Dim ErrTxt As String = "true"
-        Dim ErrCol As Collection = New Collection
         Dim Tmptab As String = ""
 
         ' Variable selbst mitgeben
@@ -943,8 +940,6 @@ Public Class PrintService
         Dim boTx As String
         Dim Boda As String
         Dim cmd As System.Data.IDbCommand = Nothing
-        Dim al As DataSet = Nothing
-        Dim dt As DataTable = Nothing
 
         ' Temporäre Tabelle anlegen
         TmpTableCreate = "PRT_" & ATableView
@@ -1663,9 +1658,6 @@ Public Class PrintService
         '_____________________________________________________
         ' Variablen 
         '_____________________________________________________
-        Dim Copiesx As Integer = 1
-        Dim PageVonx As Integer = 1
-        Dim PageBisx As Integer = 9999
         Dim bPreviewx As Boolean
         Dim ret As String = ""
 
@@ -1776,7 +1768,6 @@ Public Class PrintService
 
     Private Sub TranslateDocumentSub(ByRef ARpd As ReportDocument,
                                      ByRef AGCL_Vars As Collection)
-        Dim ReportObject As CrystalDecisions.CrystalReports.Engine.ReportObject
 
         Try
             Dim rptText As CrystalDecisions.CrystalReports.Engine.TextObject
@@ -1784,14 +1775,7 @@ Public Class PrintService
             Dim rptFormula As CrystalDecisions.CrystalReports.Engine.FormulaFieldDefinition
 
 
-            Dim mstr As String = ""
-
-
             For il As Integer = 0 To ARpd.ReportDefinition.ReportObjects.Count - 1
-
-                ReportObject = ARpd.ReportDefinition.ReportObjects(il)
-
-                mstr = mstr & ARpd.ReportDefinition.ReportObjects(il).ToString & vbCrLf
 
                 ' A failure on one object is ignored so the rest are still handled.
                 Try
@@ -1922,7 +1906,6 @@ Public Class PrintService
         Dim DbType As String = ""
 
 
-        Dim DBCONTYP As String = GCLV_Global.GetValue("DBCONTYP")
         Dim DBSERVER As String = GCLV_Global.GetValue("DBSERVER")
         Dim DBDATASRC As String = GCLV_Global.GetValue("DBDATASRC")
         Dim DBNAME As String = GCLV_Global.GetValue("DBNAME")
@@ -1960,7 +1943,6 @@ Public Class PrintService
             Select Case DbType.ToUpper
                 ' XML sources are left unchanged.
                 Case "XML", "ADO.NET (XML)"
-                    Dim p As String = Gs_REPORTDATAPATH
 
                 Case Else
                     ' Siehe auch: ks800_PrintCR
